@@ -31,7 +31,8 @@ Module Pomoc
         Return Kopia
     End Function
 
-    ''' <summary>Runs the action and answers each modal window that it opens with the next answer.</summary>
+    ''' <summary>Runs the action and answers each modal window that it opens with the next answer;
+    ''' a window with no answer left fails the test.</summary>
     Sub Odpowiadaj(Akcja As Action, ParamArray Odpowiedzi() As Action(Of Form))
         Dim Kolejka As New Queue(Of Action(Of Form))(Odpowiedzi)
         Dim Odpowiedziane As New HashSet(Of Form)
@@ -39,8 +40,9 @@ Module Pomoc
         Using Zegar As New Timer With {.Interval = 150}
             AddHandler Zegar.Tick, Sub()
                                        Dim Okno = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
-                                       If Okno Is Nothing OrElse Kolejka.Count = 0 OrElse Not Odpowiedziane.Add(Okno) Then Return
+                                       If Okno Is Nothing OrElse Not Odpowiedziane.Add(Okno) Then Return
                                        Try
+                                           If Kolejka.Count = 0 Then Throw New InvalidOperationException("Nieoczekiwane okno: " & Okno.Text)
                                            Kolejka.Dequeue()(Okno)
                                        Catch ex As Exception
                                            Blad = ex

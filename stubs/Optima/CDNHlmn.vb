@@ -35,12 +35,12 @@ Namespace CDNHlmn
                 Return Numerator.DefinicjaDokumentu.ID
             End Get
         End Property
-        <Kolumna("Trn_MagZrdID")> Friend ReadOnly Property MagZrdID As Integer
+        <Kolumna("Trn_MagZrdID")> Friend ReadOnly Property MagZrdID As Integer?
             Get
                 Return MagazynZrodlowy?.ID
             End Get
         End Property
-        <Kolumna("Trn_FPlID")> Friend ReadOnly Property FPlID As Integer
+        <Kolumna("Trn_FPlID")> Friend ReadOnly Property FPlID As Integer?
             Get
                 Return FormaPlatnosci?.ID
             End Get
