@@ -23,7 +23,7 @@ Public Class Form_Opcje
     Public Sub New()
         Text = "Opcje"
         StartPosition = FormStartPosition.Manual
-        Size = New Size(480, 520)
+        Size = New Size(580, 520)
         Controls.Add(Pola)
         Controls.Add(Button_Zapisz)
         AddHandler Button_Zapisz.Click, AddressOf Zapisz
@@ -36,7 +36,7 @@ Public Class Form_Opcje
             Pola.Controls.Add(New Label With {.Text = Grupa.Key, .Location = New Point(8, y), .AutoSize = True, .Font = New Font(Font, FontStyle.Bold)})
             y += 24
             For Each Par In Grupa
-                Pola.Controls.Add(New Label With {.Text = Par.Nazwa, .Location = New Point(16, y + 3), .Size = New Size(250, 20)})
+                Pola.Controls.Add(New Label With {.Text = Par.Nazwa, .Location = New Point(16, y + 3), .Size = New Size(350, 20)})
                 Dim Wartosc = Rejestr_Odczytaj(Par.Nazwa, False).ToString
                 Dim Pole As Control
                 If Par.Typ = JK_Struktury.MyApp_Par_Dodatkowe_Class.Par_Dodatkowy.MyApp_Par_Dodatkowe_Enum_Typ_Elementow.ListaRozwijana Then
@@ -48,7 +48,7 @@ Public Class Form_Opcje
                     Pole = New TextBox With {.Text = Wartosc}
                 End If
                 Pole.Name = Par.Nazwa
-                Pole.SetBounds(270, y, 170, 21)
+                Pole.SetBounds(370, y, 170, 21)
                 Pola.Controls.Add(Pole)
                 y += 26
             Next

@@ -16,7 +16,7 @@ Public Module Module_JK_Tabele
     End Function
 
     ''' <summary>The rows of a query; values go in as parameters @p0, @p1, ...</summary>
-    Friend Function Wynik_SQL(_Polaczenie As String, _Sql As String, ParamArray _Wartosci() As Object) As DataTable
+    Public Function Wynik_SQL(_Polaczenie As String, _Sql As String, ParamArray _Wartosci() As Object) As DataTable
         Using con As New NpgsqlConnection(_Polaczenie), cmd As New NpgsqlCommand(_Sql, con)
             For i = 0 To _Wartosci.Length - 1
                 cmd.Parameters.AddWithValue("p" & i, _Wartosci(i))

@@ -6,18 +6,10 @@ Imports Npgsql
 ''' <summary>The tests' shared steps: the demo company's database, Form1 and its modal windows.</summary>
 Module Pomoc
 
-    ''' <summary>The rows of a query on the demo company's database; values go in as @p0, @p1, ...</summary>
-    Function Baza(Sql As String, ParamArray Wartosci() As Object) As DataTable
+    ''' <summary>The rows of a query on the demo company's database.</summary>
+    Function Baza(Sql As String) As DataTable
         Dim Polaczenie As New NpgsqlConnectionStringBuilder(ConfigurationManager.ConnectionStrings("Optima").ConnectionString) With {.Database = "cdn_demo"}
-        Using con As New NpgsqlConnection(Polaczenie.ConnectionString), cmd As New NpgsqlCommand(Sql, con)
-            For i = 0 To Wartosci.Length - 1
-                cmd.Parameters.AddWithValue("p" & i, Wartosci(i))
-            Next
-            Dim Tabela As New DataTable
-            con.Open()
-            Tabela.Load(cmd.ExecuteReader())
-            Return Tabela
-        End Using
+        Return JK_Bibliotekax_4.Module_JK_Tabele.Wynik_SQL(Polaczenie.ConnectionString, Sql)
     End Function
 
     ''' <summary>The data file, or a copy of it with the given texts replaced.</summary>
