@@ -128,9 +128,9 @@ Public Class Form1
                 TSL_Status.Text = "Importowanie dokumentu: " & Dokument.NumerPelny & "..."
 
                 ' Documents whose full number, including the configured prefix, already exists in
-                ' Optima are skipped. This also makes re-running the same file harmless for
-                ' invoices already imported.
-                Dim Czy_Jest_w_OPT As DataTable = Tabela_Select("trn_trnid", "cdn.tranag", "Trn_NumerPelny = '" & Replace(Dokument.NumerPelny.ToString, "'", "''") & "' ", "", False, 0)
+                ' Optima, as its number or as its foreign number, are skipped. This also makes
+                ' re-running the same file harmless for invoices already imported.
+                Dim Czy_Jest_w_OPT As DataTable = Tabela_Select("trn_trnid", "cdn.tranag", "'" & Replace(Dokument.NumerPelny.ToString, "'", "''") & "' IN (Trn_NumerPelny, Trn_NumerObcy) ", "", False, 0)
 
 
                 If Czy_Jest_w_OPT.Rows.Count > 0 Then
@@ -206,6 +206,7 @@ Public Class Form1
                     Dokument_HA.MagazynZrodlowy = JK_OPT_Sesja.CreateObject("CDN.Magazyny").item("Mag_Symbol='" & Rejestr_Odczytaj("Symbol magazynu dla dokumentów", False).ToString.Trim.ToUpper & "'")
                     '========
                     Podmiot_HA_Nie_odnalezion = False
+                    Blad_Generowania = False
                     Try
                         ' CheckBox1 is checked and disabled in the designer, and nothing here
                         ' changes it, so the NIP search is the branch that runs.
@@ -257,7 +258,7 @@ Public Class Form1
                         End If
 
                         Dokument_HA.PodmiotTyp = Podmiot_Domyslny.PodmiotTyp
-                        Dokument_HA.PodmiotTyp = Podmiot_Domyslny.ID
+                        Dokument_HA.PodID = Podmiot_Domyslny.ID
                         Dokument_HA.Podmiot = Podmiot_Domyslny
 
                         ' A customer found by lookup keeps its own payment form; only created or

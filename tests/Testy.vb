@@ -101,6 +101,30 @@ Public Class Testy
     End Sub
 
     <Fact>
+    Public Sub Import_Bez_Oryginalnego_Numeru_I_Z_Blednym_Dokumentem()
+        Firma.Value.Clear()
+        Using f = Nowy_Form1()
+            Try
+                JK_Rejestry.Rejestr_Zapisz("Czy importować dokumenty z ORYGINALNYM numerem", "Nie", False)
+                Baza("insert into cdn.tranag (trn_numerobcy) values ('4/2026')")
+                Odpowiadaj(AddressOf f.Button_Wczytaj.PerformClick, Otworz(Plik("faktury.xml", "1/2026", "4/2026", "Konsultacja", "Towar B",
+                                                                                "PLN</KodWaluty><P_1>2026-03-05", "USD</KodWaluty><P_1>2026-03-05")))
+                Odpowiadaj(AddressOf f.Button_Zapisz.PerformClick)
+            Finally
+                JK_Rejestry.Rejestr_Zapisz("Czy importować dokumenty z ORYGINALNYM numerem", "Tak", False)
+                Baza("delete from cdn.tranag where trn_numerobcy = '4/2026'")
+            End Try
+
+            Dim s = Status()
+            ' A document imported before under Optima's own number is found by the file's number.
+            Assert.Contains("Pomijam dokument 4/2026 - istnieje w Optimie!", s)
+            ' The document with an unknown currency follows a complete one and is still not taken as complete.
+            Assert.Contains("Nie znaleziono obiektu: WNa_Symbol='USD'", s)
+            Assert.Single(Regex.Matches(s, "Wersja demo NIE zapisuje dokumentów do Optimy!"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Opcje_Zmieniaja_Przedrostek_Numeru()
         Using f = Nowy_Form1()
             Dim Poprzednia = ""

@@ -20,7 +20,7 @@ Namespace CDNHlmn
         <Kolumna("Trn_DataWys")> Public Property DataWys As Date
         <Kolumna("Trn_TypNB")> Public Property TypNB As Integer
         <Kolumna("Trn_PodmiotTyp")> Public Property PodmiotTyp As Integer
-        <Kolumna("Trn_PodID")> Friend Property PodID As Integer
+        <Kolumna("Trn_PodID")> Public Property PodID As Integer
         <Kolumna("Trn_PodNipE")> Public Property PodNipE As String = ""
         <Kolumna("Trn_Uwagi")> Public Property Uwagi As String = ""
         Public ReadOnly Property Numerator As New OP_KASBOLib.NumeratorClass
