@@ -105,8 +105,8 @@ Public Class Form1
 
             Dim KOD_Sokaris As String = Rejestr_Odczytaj("Kod atrybutu z nazwą towaru z systemu Sokaris", False).ToString.Trim
 
-            Dim Dokument_Generator_ID As New CDNHeal.DefinicjaDokumentu
-            Dim Blad_Generowania As Boolean = False
+            Dim Definicja_Dokumentu As New CDNHeal.DefinicjaDokumentu
+            Dim Dokument_Poprawny As Boolean = False
             Dim kraj_ISO As String = ""
 
             Dim platnik_Domyslny As String = Rejestr_Odczytaj("Domyślny Kontrahent dla sprzedaży", False).ToString.Trim.ToUpper
@@ -152,39 +152,39 @@ Public Class Form1
                     Generator_Numeratora = Dokument_HA.Numerator
                     ' Only an active document definition with this symbol is used, and its
                     ' Numeracja pattern drives the original-number matching below.
-                    Dokument_Generator_ID = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").item(" DDf_Nieaktywna = 0 and DDf_Symbol='" & _dokumentHA_Symbol_dokumentu & "'")
+                    Definicja_Dokumentu = JK_OPT_Sesja.CreateObject("CDN.DefinicjeDokumentow").item(" DDf_Nieaktywna = 0 and DDf_Symbol='" & _dokumentHA_Symbol_dokumentu & "'")
 
-                    Generator_Numeratora.DefinicjaDokumentu = Dokument_Generator_ID
+                    Generator_Numeratora.DefinicjaDokumentu = Definicja_Dokumentu
 
                     If _Z_oryginalnym_Numerem Then
                         ' Podstawiam numer oryginalny:
-                        Dim tab_Dx() As String = Dokument.NumerPelny.ToString.Split("/")
-                        Dim tab2() As String = Dokument_Generator_ID.Numeracja.Split("/")
+                        Dim Czesci_Numeru() As String = Dokument.NumerPelny.ToString.Split("/")
+                        Dim Czesci_Numeracji() As String = Definicja_Dokumentu.Numeracja.Split("/")
 
                         ' Segments that are "@brak" are removed from the Optima numbering pattern
                         ' before its segment count is compared with the file number split on "/".
                         ' For example, file number "15/2023" against pattern "@numer/@rok" gives
                         ' two segments on each side, so NumerNr becomes "15".
-                        tab2 = tab2.Except({"@brak"}).ToArray()
+                        Czesci_Numeracji = Czesci_Numeracji.Except({"@brak"}).ToArray()
 
                         ' The original number is used only when both have the same number of
                         ' segments. Otherwise Optima numbers the document itself and the file
                         ' number is kept in NumerObcy.
-                        If tab_Dx.Length = tab2.Length Then
+                        If Czesci_Numeru.Length = Czesci_Numeracji.Length Then
                             ' The first pattern segment that is @numer or @numerS gives the
                             ' position of the number in the file number. A later branch is tested
                             ' only when every earlier one failed, and if none of the first four
                             ' match, the fifth file segment is taken.
-                            If tab2(0) = "@numerS" OrElse tab2(0) = "@numer" Then
-                                Generator_Numeratora.NumerNr = tab_Dx(0)
-                            ElseIf tab2(1) = "@numerS" OrElse tab2(1) = "@numer" Then
-                                Generator_Numeratora.NumerNr = tab_Dx(1)
-                            ElseIf tab2(2) = "@numerS" OrElse tab2(2) = "@numer" Then
-                                Generator_Numeratora.NumerNr = tab_Dx(2)
-                            ElseIf tab2(3) = "@numerS" OrElse tab2(3) = "@numer" Then
-                                Generator_Numeratora.NumerNr = tab_Dx(3)
+                            If Czesci_Numeracji(0) = "@numerS" OrElse Czesci_Numeracji(0) = "@numer" Then
+                                Generator_Numeratora.NumerNr = Czesci_Numeru(0)
+                            ElseIf Czesci_Numeracji(1) = "@numerS" OrElse Czesci_Numeracji(1) = "@numer" Then
+                                Generator_Numeratora.NumerNr = Czesci_Numeru(1)
+                            ElseIf Czesci_Numeracji(2) = "@numerS" OrElse Czesci_Numeracji(2) = "@numer" Then
+                                Generator_Numeratora.NumerNr = Czesci_Numeru(2)
+                            ElseIf Czesci_Numeracji(3) = "@numerS" OrElse Czesci_Numeracji(3) = "@numer" Then
+                                Generator_Numeratora.NumerNr = Czesci_Numeru(3)
                             Else
-                                Generator_Numeratora.NumerNr = tab_Dx(4)
+                                Generator_Numeratora.NumerNr = Czesci_Numeru(4)
                             End If
                         Else
                             Form_Status_Dodaj_Opis("#CZłe dopasowanie formtów numerów z JPK_FA i Optimy! Użyję domyślnej numeracji z Optimy.", False, "", False, False)
@@ -206,7 +206,7 @@ Public Class Form1
                     Dokument_HA.MagazynZrodlowy = JK_OPT_Sesja.CreateObject("CDN.Magazyny").item("Mag_Symbol='" & Rejestr_Odczytaj("Symbol magazynu dla dokumentów", False).ToString.Trim.ToUpper & "'")
                     '========
                     Podmiot_HA_Nie_odnalezion = False
-                    Blad_Generowania = False
+                    Dokument_Poprawny = False
                     Try
                         ' CheckBox1 is checked and disabled in the designer, and nothing here
                         ' changes it, so the NIP search is the branch that runs.
@@ -286,9 +286,9 @@ Public Class Form1
                         ' the leading newline when the notes were empty.
                         Dokument_HA.Uwagi = (Dokument_HA.Uwagi & vbNewLine & Dokument.Opis).Trim
 
-                        ' True here means the document may be saved. Any position that cannot be
-                        ' matched or added sets it back to False, and it is checked before Save.
-                        Blad_Generowania = True
+                        ' Any position that cannot be matched or added sets this back to False, and
+                        ' it is checked before Save.
+                        Dokument_Poprawny = True
 
 
                         ' Dodaję pozycje:
@@ -299,7 +299,7 @@ Public Class Form1
                         For Each pozycja As JK_Struktury.Dokument_HA_Class.Pozycja_HA In Dokument.Pozycje
                             ele = Dokument_HA.Elementy.AddNew()
                             Try
-                                Dim Towar2 As New CDNTwrb1.Towar
+                                Dim Towar As New CDNTwrb1.Towar
                                 Dim Index_Atrybutu As DataTable
                                 Try
 
@@ -312,11 +312,11 @@ Public Class Form1
 
                                     ' If several products carry the same attribute value, the
                                     ' first row returned is used.
-                                    Towar2 = Towary_Ob.item(" Twr_TwrId= " & Index_Atrybutu.Rows(0).Item("TwA_TwrId"))
+                                    Towar = Towary_Ob.item(" Twr_TwrId= " & Index_Atrybutu.Rows(0).Item("TwA_TwrId"))
 
                                     Form_Status_Dodaj_Opis("                          dodaję towar (nazwa): " & pozycja.Nazwa & " ilość: " & pozycja.Ilosc & " cena: " & pozycja.CenaT, False, "", False, False)
-                                    ele.TowarKod = Towar2.Kod
-                                    Form_Status_Dodaj_Opis("                          odszukany kod towaru: " & Towar2.Kod, False, "", False, False)
+                                    ele.TowarKod = Towar.Kod
+                                    Form_Status_Dodaj_Opis("                          odszukany kod towaru: " & Towar.Kod, False, "", False, False)
                                     ele.Ilosc = pozycja.Ilosc
                                     ele.CenaT = pozycja.CenaT
 
@@ -326,12 +326,12 @@ Public Class Form1
 
                                     Try
                                         ' Szukam po nazwie:
-                                        Towar2 = Towary_Ob.Item(" Twr_Nazwa = '" & Replace(pozycja.Nazwa, "'", "''") & "'")
+                                        Towar = Towary_Ob.Item(" Twr_Nazwa = '" & Replace(pozycja.Nazwa, "'", "''") & "'")
 
                                         Form_Status_Dodaj_Opis("                          dodaję towar (nazwa): " & pozycja.Nazwa & " ilość: " & pozycja.Ilosc & " cena: " & pozycja.CenaT, False, "", False, False)
 
-                                        ele.TowarKod = Towar2.Kod
-                                        Form_Status_Dodaj_Opis("                          odszukany kod towaru: " & Towar2.Kod, False, "", False, False)
+                                        ele.TowarKod = Towar.Kod
+                                        Form_Status_Dodaj_Opis("                          odszukany kod towaru: " & Towar.Kod, False, "", False, False)
                                         ele.Ilosc = pozycja.Ilosc
                                         ele.CenaT = pozycja.CenaT
 
@@ -349,12 +349,12 @@ Public Class Form1
 
                                             Try
                                                 ' Szukam po KODZIE:
-                                                Towar2 = Towary_Ob.Item("Twr_KOD = '" & Replace(Kod_T, "'", "''") & "'")
+                                                Towar = Towary_Ob.Item("Twr_KOD = '" & Replace(Kod_T, "'", "''") & "'")
 
                                                 Form_Status_Dodaj_Opis("                          dodaję towar : " & pozycja.Nazwa & vbNewLine & "                               ilość: " & pozycja.Ilosc & " cena: " & pozycja.CenaT, False, "", False, False)
 
-                                                ele.TowarKod = Towar2.Kod
-                                                Form_Status_Dodaj_Opis("                          odszukany kod towaru: " & Towar2.Kod, False, "", False, False)
+                                                ele.TowarKod = Towar.Kod
+                                                Form_Status_Dodaj_Opis("                          odszukany kod towaru: " & Towar.Kod, False, "", False, False)
                                                 ele.Ilosc = pozycja.Ilosc
                                                 ele.CenaT = pozycja.CenaT
 
@@ -363,7 +363,7 @@ Public Class Form1
                                                 ' it by attribute without asking again. This is
                                                 ' saved in its own session even if this document is
                                                 ' never saved.
-                                                Dodaj_Atrybut_Towaru(Towar2.ID, KOD_Sokaris, pozycja.Nazwa)
+                                                Dodaj_Atrybut_Towaru(Towar.ID, KOD_Sokaris, pozycja.Nazwa)
 
                                                 ' The item name is overridden only on the typed-code
                                                 ' path, and only when the names differ after
@@ -378,16 +378,16 @@ Public Class Form1
                                             Catch exxx As Exception
                                                 Form_Status_Dodaj_Opis("#CBłąd!: Nie znalazłem KOD-u: " & Kod_T, False, "", False, False)
                                                 Form_StatusTree_Opis_AddNew(JK_Bibliotekax_4.JK_TreeView._TN_Status.Błąd, "Błąd!: Nie znalazłem KOD-u: " & Kod_T, JK_Bibliotekax_4.JK_TreeView._TN_Poziom.Poziom_4, -1, _TN_Image._Stop_20, False, JK_Funkcje_Graficzne._Tlo.Błąd, JK_Bibliotekax_4.JK_TreeView._TN_Poziom.Poziom_2)
-                                                Blad_Generowania = False
+                                                Dokument_Poprawny = False
                                                 ' Exit For stops adding further positions, and with
-                                                ' Blad_Generowania False the document is not saved.
+                                                ' Dokument_Poprawny False the document is not saved.
                                                 Exit For
                                             End Try
 
                                         Else
                                             Form_Status_Dodaj_Opis("#CBłąd!: Nie znalazłem kodu dla towaru: " & pozycja.Nazwa, False, "", False, False)
                                             Form_StatusTree_Opis_AddNew(JK_Bibliotekax_4.JK_TreeView._TN_Status.Błąd, "Błąd!: Nie znalazłem kodu dla towaru: " & pozycja.Nazwa, JK_Bibliotekax_4.JK_TreeView._TN_Poziom.Poziom_4, -1, _TN_Image._Stop_20, False, JK_Funkcje_Graficzne._Tlo.Błąd, JK_Bibliotekax_4.JK_TreeView._TN_Poziom.Poziom_2)
-                                            Blad_Generowania = False
+                                            Dokument_Poprawny = False
                                             Exit For
                                         End If
                                     End Try
@@ -398,7 +398,7 @@ Public Class Form1
                                 ' An unexpected error on one position marks the document as not to
                                 ' be saved, but the loop still goes on to the next position.
                                 _Bledy_Obsluga_Komunikatow_Catch("#CBłąd!: ", ex, JK_Funkcje_Graficzne._Tlo.Błąd, _Ikona.Error_20)
-                                Blad_Generowania = False
+                                Dokument_Poprawny = False
                             End Try
                         Next
                     Catch ex As Exception
@@ -407,7 +407,7 @@ Public Class Form1
 
                     End Try
 
-                    If Blad_Generowania Then
+                    If Dokument_Poprawny Then
                         ' In demo mode a document is built and checked but never saved.
                         If JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo Then
                             ' Demo, nie zapisujemy dokumentu:
@@ -446,14 +446,14 @@ Public Class Form1
             Dim Towar As CDNTwrb1.Towar = Sesja.CreateObject("CDN.Towary").Item(" Twr_TwrID = " & _Towar_ID & " ")
 
             Dim Twr_Atrybut As CDNTwrb1.TwrAtrybut
-            Dim Definicja_Artybutu As CDNTwrb1.DefAtrybut
+            Dim Definicja_Atrybutu As CDNTwrb1.DefAtrybut
 
 
             ' Dodaję atrybut:
             Form_Status_Dodaj_Opis_Debug("Dodawanie atrybutu towaru (" & Towar.Kod & "): " & _Atrybut_Kod & " o wartości: " & _Atrybut_Wartosc, False, "", False)
             Twr_Atrybut = Towar.Atrybuty.AddNew()
-            Definicja_Artybutu = Sesja.CreateObject("CDN.DefAtrybuty").Item(" DeA_Kod = '" & _Atrybut_Kod & "' ")
-            Twr_Atrybut.DeAID = Definicja_Artybutu.ID
+            Definicja_Atrybutu = Sesja.CreateObject("CDN.DefAtrybuty").Item(" DeA_Kod = '" & _Atrybut_Kod & "' ")
+            Twr_Atrybut.DeAID = Definicja_Atrybutu.ID
             Twr_Atrybut.Wartosc = _Atrybut_Wartosc.Trim
             Sesja.Save()
 
@@ -626,31 +626,31 @@ Public Class Form1
                                 Dim _Dokument As JK_Struktury.Dokument_HA_Class = _Dokumenty_HA.Dokumenty_HA(_numer_Dokumentu_ID)
 
                                 If Not IsNothing(_Dokument) Then
-                                    Dim _Pozycja_son As New JK_Struktury.Dokument_HA_Class.Pozycja_HA
+                                    Dim _Pozycja As New JK_Struktury.Dokument_HA_Class.Pozycja_HA
 
-                                    _Pozycja_son.Nazwa = Pojedyncza_Pozycja_Dokumentu("P_7").InnerText
-                                    _Pozycja_son.JM = Pojedyncza_Pozycja_Dokumentu("P_8A").InnerText
+                                    _Pozycja.Nazwa = Pojedyncza_Pozycja_Dokumentu("P_7").InnerText
+                                    _Pozycja.JM = Pojedyncza_Pozycja_Dokumentu("P_8A").InnerText
                                     ' The decimal point is replaced by a comma before the implicit
                                     ' conversion, so "2.5" becomes "2,5". This relies on the
                                     ' current culture using a comma as decimal separator.
-                                    _Pozycja_son.Ilosc = Pojedyncza_Pozycja_Dokumentu("P_8B").InnerText.Trim.Replace(".", ",")
-                                    _Pozycja_son.CenaT = Pojedyncza_Pozycja_Dokumentu("P_9A").InnerText.Trim.Replace(".", ",")
+                                    _Pozycja.Ilosc = Pojedyncza_Pozycja_Dokumentu("P_8B").InnerText.Trim.Replace(".", ",")
+                                    _Pozycja.CenaT = Pojedyncza_Pozycja_Dokumentu("P_9A").InnerText.Trim.Replace(".", ",")
 
                                     ' P_12 values "ZW" (exempt) and "NP" (not taxable) both give
                                     ' rate 0 and differ only in the flag. Any other value is read
                                     ' as a numeric rate, for example "23" gives 23.
                                     If Pojedyncza_Pozycja_Dokumentu("P_12").InnerText.ToUpper = "ZW" Then
-                                        _Pozycja_son.StawkaVAT = 0
-                                        _Pozycja_son.StawkaVAT_FLAGA = JK_Struktury.StawkaVAT_Flaga_Enum.zwolniona
+                                        _Pozycja.StawkaVAT = 0
+                                        _Pozycja.StawkaVAT_FLAGA = JK_Struktury.StawkaVAT_Flaga_Enum.zwolniona
                                     ElseIf Pojedyncza_Pozycja_Dokumentu("P_12").InnerText.ToUpper = "NP" Then
-                                        _Pozycja_son.StawkaVAT = 0
-                                        _Pozycja_son.StawkaVAT_FLAGA = JK_Struktury.StawkaVAT_Flaga_Enum.nieopodatkowana
+                                        _Pozycja.StawkaVAT = 0
+                                        _Pozycja.StawkaVAT_FLAGA = JK_Struktury.StawkaVAT_Flaga_Enum.nieopodatkowana
                                     Else
-                                        _Pozycja_son.StawkaVAT = Pojedyncza_Pozycja_Dokumentu("P_12").InnerText.Trim.Replace(".", ",")
-                                        _Pozycja_son.StawkaVAT_FLAGA = JK_Struktury.StawkaVAT_Flaga_Enum.vat
+                                        _Pozycja.StawkaVAT = Pojedyncza_Pozycja_Dokumentu("P_12").InnerText.Trim.Replace(".", ",")
+                                        _Pozycja.StawkaVAT_FLAGA = JK_Struktury.StawkaVAT_Flaga_Enum.vat
                                     End If
 
-                                    _Dokument.DodajPozycje(_Pozycja_son)
+                                    _Dokument.DodajPozycje(_Pozycja)
                                     _Dokumenty_HA.Dokumenty_HA(_numer_Dokumentu_ID) = _Dokument
 
                                 Else
@@ -700,21 +700,21 @@ Public Class Form1
         Try
             ' An address with no comma, or a last part with no space, makes the Mid or index calls
             ' throw. The whole text is then kept in AdresDodatkowy.
-            Dim dd = _P_3B.Trim.Split(",")
+            Dim Czesci_Adresu = _P_3B.Trim.Split(",")
 
-            _Adres.Miasto = Mid(dd(dd.Length - 1).Trim, InStr(dd(dd.Length - 1).Trim, " ")).Trim
+            _Adres.Miasto = Mid(Czesci_Adresu(Czesci_Adresu.Length - 1).Trim, InStr(Czesci_Adresu(Czesci_Adresu.Length - 1).Trim, " ")).Trim
 
-            If InStrRev(dd(dd.Length - 2), " ") > 0 Then
+            If InStrRev(Czesci_Adresu(Czesci_Adresu.Length - 2), " ") > 0 Then
                 ' When the street part contains a space, its last word is passed to
                 ' JK_Oddaj_Kraj_UE_Nazwa to get the country.
-                _Adres.Kraj = JK_NIP.JK_Oddaj_Kraj_UE_Nazwa(Mid(dd(dd.Length - 2), InStrRev(dd(dd.Length - 2), " ")).Trim).Trim
+                _Adres.Kraj = JK_NIP.JK_Oddaj_Kraj_UE_Nazwa(Mid(Czesci_Adresu(Czesci_Adresu.Length - 2), InStrRev(Czesci_Adresu(Czesci_Adresu.Length - 2), " ")).Trim).Trim
             Else
                 _Adres.Kraj = ""
                 ' Otherwise the words of the second part are tried one by one as EU country codes.
                 ' The first word that gives a country name sets Kraj and is removed from the city.
-                Dim aa() As String = dd(1).Trim.Split(" ")
+                Dim Slowa() As String = Czesci_Adresu(1).Trim.Split(" ")
                 Dim kraj As String = ""
-                For Each element In aa
+                For Each element In Slowa
                     kraj = JK_NIP.JK_Oddaj_Kraj_UE_ISO(element.Trim).Trim
                     kraj = JK_NIP.JK_Oddaj_Kraj_UE_Nazwa(kraj.Trim).Trim
                     If kraj.Trim <> "" Then
@@ -725,8 +725,8 @@ Public Class Form1
                 Next
             End If
 
-            _Adres.Ulica = dd(dd.Length - 2).Trim
-            _Adres.KodPocztowy = Mid(dd(dd.Length - 1).Trim, 1, InStr(dd(dd.Length - 1).Trim, " ")).Trim
+            _Adres.Ulica = Czesci_Adresu(Czesci_Adresu.Length - 2).Trim
+            _Adres.KodPocztowy = Mid(Czesci_Adresu(Czesci_Adresu.Length - 1).Trim, 1, InStr(Czesci_Adresu(Czesci_Adresu.Length - 1).Trim, " ")).Trim
 
         Catch ex As Exception
             _Adres.AdresDodatkowy = _P_3B
