@@ -80,7 +80,7 @@ Public Class Form1
 
         ' This setting is read only once, here. The file reader uses this value, so a change made
         ' later takes effect only after the form is reopened.
-        Data_Wystawienie_z_Pola_P6 = IIf(Rejestr_Odczytaj("Data Wystawienia pobierana z pola <P1/P6>", False).ToString.Trim.ToUpper = "P6", True, False)
+        Data_Wystawienie_z_Pola_P6 = Rejestr_Odczytaj("Data Wystawienia pobierana z pola <P1/P6>", False).ToString.Trim.ToUpper = "P6"
 
         My.Application.DoEvents()
 
@@ -105,7 +105,7 @@ Public Class Form1
 
             Dim KOD_Sokaris As String = Rejestr_Odczytaj("Kod atrybutu z nazwą towaru z systemu Sokaris", False).ToString.Trim
 
-            Dim Definicja_Dokumentu As New CDNHeal.DefinicjaDokumentu
+            Dim Definicja_Dokumentu As CDNHeal.DefinicjaDokumentu
             Dim Dokument_Poprawny As Boolean = False
             Dim kraj_ISO As String = ""
 
@@ -299,7 +299,7 @@ Public Class Form1
                         For Each pozycja As JK_Struktury.Dokument_HA_Class.Pozycja_HA In Dokument.Pozycje
                             ele = Dokument_HA.Elementy.AddNew()
                             Try
-                                Dim Towar As New CDNTwrb1.Towar
+                                Dim Towar As CDNTwrb1.Towar
                                 Dim Index_Atrybutu As DataTable
                                 Try
 
@@ -503,9 +503,6 @@ Public Class Form1
         OpenFileDialog1.FileName = "*.xml"
         OpenFileDialog1.ShowDialog()
         Me.Refresh()
-
-        Dim Waluta As String = "PLN"
-        Dim kraj_available As Boolean = False
 
         Dim Dokument_przedrostek As String = ""
 
